@@ -428,8 +428,6 @@ Partial Public Class mGALSync
 
     End Sub
 #End Region
-    Declare Auto Function FindWindow Lib "user32" (ByVal lpClassWindow As String, ByVal lpWindowName As String) As IntPtr
-    Declare Auto Function ShowWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Long) As Long
     ' Prevent multiple instances of this process
     <STAThread()> _
     Public Overloads Shared Sub Main(ByVal args() As String)

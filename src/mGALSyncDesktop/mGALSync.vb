@@ -131,7 +131,7 @@ Partial Public Class mGALSync
     Public Const SND_RESOURCE As Integer = &H40004
 
     'USED TO HELP FIND AND DISPLAY THE FORM
-    Declare Auto Function FindWindow Lib "user32" (ByVal lpClassWindow As String, ByVal lpWindowName As String) As IntPtr
+    Declare Auto Function FindWindow Lib "user32" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpClassWindow As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
 
     Declare Auto Function ShowWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Long) As Long
 	''' <summary>

@@ -1,0 +1,58 @@
+Imports System.IO
+Imports System.Reflection
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Gives each test its own registry (MONO_REGISTRY_PATH, set before the first registry access),
+''' its own folders, and reaches the form's private members the way its own handlers call them.
+''' </summary>
+Public Module TestEnvironment
+    Public ReadOnly Root As String = MakeRoot()
+
+    Private Function MakeRoot() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "mGALSyncTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"))
+        Return folder
+    End Function
+
+    ''' <summary>Clears the program's settings and gives back a new empty folder under Root.</summary>
+    Public Function Reset() As String
+        Registry.LocalMachine.DeleteSubKeyTree(mGALSyncDesktop.mGALSync.stAppKey, False)
+        Dim folder As String = Path.Combine(Root, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ''' <summary>Stores settings under stAppKey, as the Options dialog does.</summary>
+    Public Sub SetSettings(ByVal ParamArray nameValues() As Object)
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(mGALSyncDesktop.mGALSync.stAppKey)
+            For i As Integer = 0 To nameValues.Length - 1 Step 2
+                key.SetValue(CStr(nameValues(i)), nameValues(i + 1))
+            Next
+        End Using
+    End Sub
+
+    Public Function GetSetting(ByVal name As String) As Object
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(mGALSyncDesktop.mGALSync.stAppKey)
+            Return If(key Is Nothing, Nothing, key.GetValue(name))
+        End Using
+    End Function
+
+    ''' <summary>Calls a private method of the form, as its handlers and threads do.</summary>
+    Public Function CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
+        Dim method As MethodInfo = target.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Try
+            Return method.Invoke(target, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>Reads a private field of the form, such as a control.</summary>
+    Public Function GetPrivate(ByVal target As Object, ByVal name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(target)
+    End Function
+End Module
