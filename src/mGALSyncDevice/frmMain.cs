@@ -1265,6 +1265,7 @@ namespace mGALSyncDevice
 			// first, so it does not linger.
 			e.Cancel = true; // Prevent the user from closing this window 
 			myNotifyIcon.Remove();
+			this.Closing -= new System.ComponentModel.CancelEventHandler(this.frmMain_Closing); // Application.Exit closes this form again
 			Application.Exit(); //Application is terminated
 		}
 

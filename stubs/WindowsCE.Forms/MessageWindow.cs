@@ -19,7 +19,7 @@ namespace Microsoft.WindowsCE.Forms
 		public MessageWindow()
 		{
 			sink = new Sink(this);
-			sink.CreateHandle(new System.Windows.Forms.CreateParams());
+			sink.CreateHandle(new System.Windows.Forms.CreateParams { Caption = "" });
 		}
 
 		public IntPtr Hwnd

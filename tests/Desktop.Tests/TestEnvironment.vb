@@ -51,8 +51,11 @@ Public Module TestEnvironment
         End Try
     End Function
 
-    ''' <summary>Reads a private field of the form, such as a control.</summary>
+    ''' <summary>Reads a private field of the form, or a control (a WithEvents field is a property).</summary>
     Public Function GetPrivate(ByVal target As Object, ByVal name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(target)
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+        Dim field As FieldInfo = target.GetType().GetField(name, flags)
+        If field IsNot Nothing Then Return field.GetValue(target)
+        Return target.GetType().GetProperty(name, flags).GetValue(target, Nothing)
     End Function
 End Module

@@ -1,0 +1,130 @@
+Imports System.IO
+Imports mGALSyncDesktop
+
+''' <summary>The main window: start (D1), stop (D4), hide and show (D13), details (D14), docking (D16).</summary>
+Public Class MainWindowTests
+    Implements IDisposable
+
+    Private ReadOnly myFolder As String = TestEnvironment.Reset()
+    Private myForm As mGALSync
+
+    ''' <summary>Creates and shows the window as Main does; the device folder exists when docked.</summary>
+    Private Function Start(ByVal docked As Boolean) As mGALSync
+        Dim myDevice As String = Path.Combine(myFolder, "device")
+        If docked Then Directory.CreateDirectory(myDevice)
+        Environment.SetEnvironmentVariable("DEVICE_STANDIN_DIR", myDevice)
+        Environment.SetEnvironmentVariable("OUTLOOK_STANDIN_DIR", Path.Combine(myFolder, "no profile"))
+        myForm = New mGALSync()
+        myForm.Show()
+        Application.DoEvents()
+        Return myForm
+    End Function
+
+    Private Function Control(Of T)(ByVal name As String) As T
+        Return DirectCast(TestEnvironment.GetPrivate(myForm, name), T)
+    End Function
+
+    <Fact>
+    Public Sub StartShowsTheWindowThatMainsSingleInstanceCheckFinds()
+        Start(False)
+        Assert.NotEqual(IntPtr.Zero, mGALSync.FindWindow(Nothing, "Fabrikam Software GALSync"))
+        Assert.True(Control(Of NotifyIcon)("myNotifyIcon").Visible)
+    End Sub
+
+    <Fact>
+    Public Sub LoadShowsTheLastSyncTheTrialAndTheModeOfTheDockedDevice()
+        TestEnvironment.SetSettings("LastSyncSuccess", "14/12/2026 09:30:00")
+        Start(False)
+        Assert.Equal("Last Sync: 14/12/2026 09:30:00", Control(Of Label)("lblLastSync").Text)
+        Assert.Equal("Unregistered", Control(Of Label)("lblRegistered").Text)
+        Assert.Equal("15 days", Control(Of Label)("lblDays").Text)
+        Assert.True(Control(Of Label)("lblDays").Visible)
+        Assert.True(Control(Of Button)("btnSyncPC").Visible)
+        Assert.False(Control(Of Button)("btnSyncDevice").Visible)
+        Assert.True(Control(Of MenuItem)("mnuFileResetPCSync").Visible)
+        Assert.False(Control(Of MenuItem)("mnuFileSyncDevice").Visible)
+        myForm.Close()
+
+        ' The trial counts from the first start, stored as InstallDate.
+        TestEnvironment.SetSettings("InstallDate", Date.Today.AddDays(-10).ToString("yyyy-MM-dd"))
+        Start(True)
+        Assert.Equal("5 days", Control(Of Label)("lblDays").Text)
+        Assert.True(Control(Of Button)("btnSyncDevice").Visible)
+        Assert.False(Control(Of Button)("btnSyncPC").Visible)
+        Assert.True(Control(Of MenuItem)("mnuFileResetDeviceSync").Visible)
+        Assert.False(Control(Of MenuItem)("mnuFileSyncPC").Visible)
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsARunningSyncAndSetsTheControlsBack()
+        Start(False)
+        Control(Of Button)("btnSyncPC").PerformClick()
+        Dim mySync As Threading.Thread = myForm.mySyncThread
+        ' The sync waits for the window to show its first status line.
+        Assert.True(myForm.boThreadRunning)
+        Assert.False(Control(Of Button)("btnSyncPC").Enabled)
+        Assert.False(Control(Of MenuItem)("mnuSync").Enabled)
+        Assert.False(Control(Of Button)("btnOptions").Enabled)
+        Assert.True(Control(Of Button)("btnStopSync").Enabled)
+        Assert.True(Control(Of MenuItem)("mnuStop").Enabled)
+
+        Control(Of MenuItem)("mnuFileStopSync").PerformClick()
+        For i As Integer = 1 To 50
+            Application.DoEvents()
+            If mySync.Join(100) Then Exit For
+        Next
+        Assert.False(mySync.IsAlive)
+        Assert.False(myForm.boThreadRunning)
+        Assert.True(Control(Of Button)("btnSyncPC").Enabled)
+        Assert.False(Control(Of Button)("btnStopSync").Enabled)
+        Assert.Equal("Not Synchronized", Control(Of Label)("lblSynced").Text)
+        Dim myList As ListBox = Control(Of ListBox)("ListBox1")
+        Assert.EndsWith("Synchronization stopped", CStr(myList.Items(myList.Items.Count - 1)))
+
+        TestEnvironment.CallPrivate(myForm, "myStatus", "")
+        Assert.Equal(0, myList.Items.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceThatDocksSwitchesToDeviceMode()
+        Start(False)
+        Directory.CreateDirectory(Path.Combine(myFolder, "device"))
+        For i As Integer = 1 To 100
+            Application.DoEvents()
+            If Control(Of Button)("btnSyncDevice").Visible Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(Control(Of Button)("btnSyncDevice").Visible)
+        Assert.False(Control(Of Button)("btnSyncPC").Visible)
+    End Sub
+
+    <Fact>
+    Public Sub HideShowAndTheDetailsLinkToggleAndRestore()
+        Start(False)
+        Control(Of MenuItem)("mnuFileHide").PerformClick()
+        Assert.False(myForm.Visible)
+        Control(Of MenuItem)("mnuShow").PerformClick()
+        Assert.True(myForm.Visible)
+        Control(Of MenuItem)("mnuShow").PerformClick()
+        Assert.False(myForm.Visible)
+        Control(Of MenuItem)("mnuShow").PerformClick()
+
+        Dim myHeight As Integer = myForm.ClientSize.Height
+        Dim myLink As LinkLabel = Control(Of LinkLabel)("lnkDetails")
+        TestEnvironment.CallPrivate(myForm, "lnkDetails_LinkClicked", myLink, Nothing)
+        Assert.False(Control(Of ListBox)("ListBox1").Visible)
+        Assert.True(myForm.ClientSize.Height < myHeight)
+        Assert.Equal("Show Details", myLink.Text)
+        TestEnvironment.CallPrivate(myForm, "lnkDetails_LinkClicked", myLink, Nothing)
+        Assert.True(Control(Of ListBox)("ListBox1").Visible)
+        Assert.Equal(myHeight, myForm.ClientSize.Height)
+        Assert.Equal("Hide Details", myLink.Text)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If myForm IsNot Nothing Then
+            Control(Of NotifyIcon)("myNotifyIcon").Visible = False
+            myForm.Dispose()
+        End If
+    End Sub
+End Class
