@@ -58,11 +58,12 @@ Namespace Microsoft.Office.Interop.Outlook
             Dim mail As New Block With {.Kind = "Mail"}
             mail.Values("To") = [To]
             mail.Values("Subject") = Subject
+            Dim copies As New List(Of String)
             For Each stFile As String In Attachments.Files
-                Dim stCopy As String = "Mail" & n & " " & Path.GetFileName(stFile)
-                File.Copy(stFile, Path.Combine(stDrafts, stCopy), True)
-                mail.Values("Attachment") = stCopy
+                copies.Add("Mail" & n & " " & Path.GetFileName(stFile))
+                File.Copy(stFile, Path.Combine(stDrafts, copies(copies.Count - 1)), True)
             Next
+            If copies.Count > 0 Then mail.Values("Attachment") = String.Join("; ", copies)
             Profile.Write(Path.Combine(stDrafts, "Mail" & n & ".txt"), "Mail kept in the Drafts folder of the Outlook profile", {mail})
         End Sub
     End Class

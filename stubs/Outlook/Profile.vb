@@ -9,7 +9,8 @@
 '                     Delete): one "[Contact]" block per contact, one "Property: value" line per
 '                     contact item property that has a value, EntryID first.
 '   Drafts\           mails kept by Display: MailN.txt, a "[Mail]" block (To, Subject, and an
-'                     Attachment line naming each attached file copied beside it as "MailN name").
+'                     Attachment line naming the copies, joined by "; ", of the attached files,
+'                     kept beside it as "MailN name").
 ' A missing file is an empty one. Lines starting with # and blank lines are ignored. A backslash,
 ' carriage return or line feed in a value is written as \\, \r or \n.
 Option Strict On

@@ -8,15 +8,10 @@ Public Class MainWindowTests
     Private ReadOnly myFolder As String = TestEnvironment.Reset()
     Private myForm As mGALSync
 
-    ''' <summary>Creates and shows the window as Main does; the device folder exists when docked.</summary>
     Private Function Start(ByVal docked As Boolean) As mGALSync
         Dim myDevice As String = Path.Combine(myFolder, "device")
         If docked Then Directory.CreateDirectory(myDevice)
-        Environment.SetEnvironmentVariable("DEVICE_STANDIN_DIR", myDevice)
-        Environment.SetEnvironmentVariable("OUTLOOK_STANDIN_DIR", Path.Combine(myFolder, "no profile"))
-        myForm = New mGALSync()
-        myForm.Show()
-        Application.DoEvents()
+        myForm = TestEnvironment.Start(myDevice, Path.Combine(myFolder, "no profile"))
         Return myForm
     End Function
 
@@ -78,11 +73,10 @@ Public Class MainWindowTests
         Assert.True(Control(Of Button)("btnSyncPC").Enabled)
         Assert.False(Control(Of Button)("btnStopSync").Enabled)
         Assert.Equal("Not Synchronized", Control(Of Label)("lblSynced").Text)
-        Dim myList As ListBox = Control(Of ListBox)("ListBox1")
-        Assert.EndsWith("Synchronization stopped", CStr(myList.Items(myList.Items.Count - 1)))
+        Assert.EndsWith("Synchronization stopped", TestEnvironment.LastStatus(myForm))
 
         TestEnvironment.CallPrivate(myForm, "myStatus", "")
-        Assert.Equal(0, myList.Items.Count)
+        Assert.Equal(0, Control(Of ListBox)("ListBox1").Items.Count)
     End Sub
 
     <Fact>
@@ -122,9 +116,6 @@ Public Class MainWindowTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If myForm IsNot Nothing Then
-            Control(Of NotifyIcon)("myNotifyIcon").Visible = False
-            myForm.Dispose()
-        End If
+        TestEnvironment.Close(myForm)
     End Sub
 End Class

@@ -41,6 +41,32 @@ Public Module TestEnvironment
         End Using
     End Function
 
+    ''' <summary>
+    ''' Creates and shows the main window as Main does, on the given device folder (docked while
+    ''' it exists) and Outlook profile folder.
+    ''' </summary>
+    Public Function Start(ByVal device As String, ByVal profile As String) As mGALSyncDesktop.mGALSync
+        Environment.SetEnvironmentVariable("DEVICE_STANDIN_DIR", device)
+        Environment.SetEnvironmentVariable("OUTLOOK_STANDIN_DIR", profile)
+        Dim myForm As New mGALSyncDesktop.mGALSync()
+        myForm.Show()
+        Application.DoEvents()
+        Return myForm
+    End Function
+
+    ''' <summary>Hides the window's tray icon and disposes the window.</summary>
+    Public Sub Close(ByVal myForm As mGALSyncDesktop.mGALSync)
+        If myForm Is Nothing Then Return
+        DirectCast(GetPrivate(myForm, "myNotifyIcon"), NotifyIcon).Visible = False
+        myForm.Dispose()
+    End Sub
+
+    ''' <summary>The last line of the window's status list.</summary>
+    Public Function LastStatus(ByVal myForm As mGALSyncDesktop.mGALSync) As String
+        Dim myList As ListBox = DirectCast(GetPrivate(myForm, "ListBox1"), ListBox)
+        Return CStr(myList.Items(myList.Items.Count - 1))
+    End Function
+
     ''' <summary>Calls a private method of the form, as its handlers and threads do.</summary>
     Public Function CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
         Dim method As MethodInfo = target.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
