@@ -725,10 +725,17 @@ Partial Public Class mGALSync
                 Try
                     m_rapi.CopyFileToDevice(stRESPath, "\mGALReset.dat", True)
                     myLog("[RES file copied to device]")
-                    ' The device application is started here with only the reset file in place. It
-                    ' is started again after the data files are copied.
+                    ' The device application is started here with only the reset file in place. A
+                    ' reset drops any data file already there, so this waits (at most a minute)
+                    ' until the device has deleted the reset file. It is started again after the
+                    ' data files are copied.
                     m_rapi.CreateProcess("\mGALSync\mGALSync.exe", "")
                     myLog("[Device EXE started]")
+                    intX = 0
+                    Do While m_rapi.DeviceFileExists("\mGALReset.dat") And intX < 60
+                        System.Threading.Thread.Sleep(1000)
+                        intX = intX + 1
+                    Loop
                 Catch
                     myStatus("Error... cannot find mGALSync on device")
                 End Try
@@ -1350,8 +1357,8 @@ SkipRecord:
                     myLog("[No details DAT file copied to device]")
                 End If
 
-                'The DEL is quite large so only copy it if there are removals
-                If File.Exists(stDeletePath) = True And intDelete > 0 Then
+                'The DEL is quite large so only copy it if there are removals or changed entries
+                If File.Exists(stDeletePath) = True And intDelete + lUpdate > 0 Then
                     m_rapi.CopyFileToDevice(stDeletePath, "\mGALDelete.dat", True)
                     myLog("[DEL file copied to device]")
                 End If

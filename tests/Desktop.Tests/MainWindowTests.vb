@@ -73,10 +73,11 @@ Public Class MainWindowTests
         Assert.True(Control(Of Button)("btnSyncPC").Enabled)
         Assert.False(Control(Of Button)("btnStopSync").Enabled)
         Assert.Equal("Not Synchronized", Control(Of Label)("lblSynced").Text)
-        Assert.EndsWith("Synchronization stopped", TestEnvironment.LastStatus(myForm))
+        Dim myList As ListBox = Control(Of ListBox)("ListBox1")
+        Assert.Contains(myList.Items.Cast(Of String), Function(line) line.EndsWith("Synchronization stopped"))
 
         TestEnvironment.CallPrivate(myForm, "myStatus", "")
-        Assert.Equal(0, Control(Of ListBox)("ListBox1").Items.Count)
+        Assert.Equal(0, myList.Items.Count)
     End Sub
 
     <Fact>

@@ -54,18 +54,16 @@ Public Module TestEnvironment
         Return myForm
     End Function
 
-    ''' <summary>Hides the window's tray icon and disposes the window.</summary>
+    ''' <summary>
+    ''' Hides the window's tray icon, stops its docking events (a later test's device folder would
+    ''' raise them) and disposes the window.
+    ''' </summary>
     Public Sub Close(ByVal myForm As mGALSyncDesktop.mGALSync)
         If myForm Is Nothing Then Return
         DirectCast(GetPrivate(myForm, "myNotifyIcon"), NotifyIcon).Visible = False
+        myForm.GetType().GetProperty("m_activesync", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(myForm, Nothing, Nothing)
         myForm.Dispose()
     End Sub
-
-    ''' <summary>The last line of the window's status list.</summary>
-    Public Function LastStatus(ByVal myForm As mGALSyncDesktop.mGALSync) As String
-        Dim myList As ListBox = DirectCast(GetPrivate(myForm, "ListBox1"), ListBox)
-        Return CStr(myList.Items(myList.Items.Count - 1))
-    End Function
 
     ''' <summary>Calls a private method of the form, as its handlers and threads do.</summary>
     Public Function CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object

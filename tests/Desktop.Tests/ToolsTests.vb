@@ -80,7 +80,7 @@ Public Class ToolsTests
         myForm = TestEnvironment.Start(myDevice, Path.Combine(myFolder, "no profile"))
         TestEnvironment.CallPrivate(myForm, "myResetDeviceSync")
         Assert.True(File.Exists(Path.Combine(myDevice, "\mGALReset.dat")))
-        Assert.EndsWith("Device Sync reset complete! Check device for progress...", TestEnvironment.LastStatus(myForm))
+        Assert.Contains("Device Sync reset complete! Check device for progress...", StatusLines())
     End Sub
 
     <Fact>
@@ -92,7 +92,7 @@ Public Class ToolsTests
         End Using
         Assert.False(myForm.boLicensed)
         Assert.Equal("Unregistered", DirectCast(TestEnvironment.GetPrivate(myForm, "lblRegistered"), Label).Text)
-        Assert.EndsWith("Registration code refused", TestEnvironment.LastStatus(myForm))
+        Assert.Contains("Registration code refused", StatusLines())
         Assert.Null(TestEnvironment.GetSetting("Registration"))
     End Sub
 
