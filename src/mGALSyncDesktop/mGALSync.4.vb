@@ -145,15 +145,14 @@ Partial Public Class mGALSync
             Me.BringToFront()
             ' Inside a Catch, the VB Err object holds the description and number of the exception
             ' just caught.
-            MessageBox.Show(Me, "Error: " & Err.Description & " No: " & Err.Number.ToString)
+            myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
 
             myStatus("Outlook Sync aborted")
             ' The same abort steps appear on every exit path; a change to one should be made to
             ' all.
             myStoppingThread()
-            Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            Me.myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Return
 
@@ -231,9 +230,8 @@ Partial Public Class mGALSync
 
             myStatus("Outlook Sync aborted")
             myStoppingThread()
-            Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            Me.myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Return
         End Try
@@ -262,7 +260,7 @@ Partial Public Class mGALSync
             myButtonStyle = MessageBoxButtons.OK
 
             Me.BringToFront()
-            myResult = MessageBox.Show(Me, myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+            myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             myStatus("Logging off Outlook...")
             Try
@@ -274,9 +272,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Outlook Sync aborted")
             myStoppingThread()
-            Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            Me.myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Return
         End Try
@@ -299,7 +296,7 @@ Partial Public Class mGALSync
             myButtonStyle = MessageBoxButtons.OK
 
             Me.BringToFront()
-            myResult = MessageBox.Show(Me, myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+            myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             myStatus("Logging off Outlook...")
             Try
@@ -311,9 +308,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Outlook Sync aborted")
             myStoppingThread()
-            Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            Me.myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Return
         End If
@@ -633,9 +629,8 @@ Partial Public Class mGALSync
                 End Try
                 myStatus("Outlook Sync aborted")
                 myStoppingThread()
-                Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                Me.myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Return
             End If
@@ -655,7 +650,7 @@ Partial Public Class mGALSync
             myButtonStyle = MessageBoxButtons.YesNo
 
             Me.BringToFront()
-            myResult = MessageBox.Show(Me, myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+            myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             ' Only No aborts; Yes continues with the sync.
             If myResult = DialogResult.No Then
@@ -669,9 +664,8 @@ Partial Public Class mGALSync
                 End Try
                 myStatus("Outlook Sync aborted")
                 myStoppingThread()
-                Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                Me.myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Return
             End If
@@ -698,7 +692,7 @@ Partial Public Class mGALSync
         Catch
             myStatus("Failed to open Contacts folder")
             Me.BringToFront()
-            MessageBox.Show(Me, "Error: " & Err.Description & " No: " & Err.Number.ToString)
+            myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
             myStatus("Logging off Outlook...")
             Try
                 rdoSession.Logoff()
@@ -709,9 +703,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Outlook Sync aborted")
             myStoppingThread()
-            Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            Me.myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Return
         End Try
@@ -2358,7 +2351,7 @@ NextEntry:
             stLastSync = myDate.ToString
             myRegKey.SetValue("LastSyncSuccess", stLastSync)
             myLog("[LastSync: " & stLastSync & "]")
-            Me.lblLastSync.Text = "Last Sync: " & stLastSync
+            mySetLabel(lblLastSync, "Last Sync: " & stLastSync)
         Catch
 
         End Try
@@ -2368,9 +2361,8 @@ NextEntry:
         myStatus("Outlook Sync complete!")
         myStoppingThread()
         ' The coloured icon marks success; every abort path uses the grey one.
-        Me.myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16.ico")
-        Me.myNotifyIcon.Text = "Synchronized"
-        lblSynced.Text = "Synchronized"
+        mySetTray("mGALSync16.ico", "Synchronized")
+        mySetLabel(lblSynced, "Synchronized")
         myLogClose()
 
     End Sub

@@ -39,9 +39,8 @@ Partial Public Class mGALSync
                     myStatus("Failed to connect")
                     myStatus("Device Sync aborted")
                     myStoppingThread()
-                    myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                    myNotifyIcon.Text = "Not Synchronized"
-                    lblSynced.Text = "Not Synchronized"
+                    mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                    mySetLabel(lblSynced, "Not Synchronized")
                     myLogClose()
                     Exit Sub
                 End Try
@@ -54,14 +53,13 @@ Partial Public Class mGALSync
             stPrompt = "Device must be connected to perform a Device Sync reset." & vbCr & vbCr & "Connect your device and try again?"
             cmdButtons = MessageBoxButtons.RetryCancel
             Me.BringToFront()
-            response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+            response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
             If Not response = DialogResult.Retry Then
                 myStatus("Device Sync reset aborted")
                 m_rapi.Disconnect()
                 myStoppingThread()
-                myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Exit Sub
             End If
@@ -75,21 +73,20 @@ Partial Public Class mGALSync
             stPrompt = "mGALSync device software was not found on your mobile device." & vbCr & vbCr & "Install device software?"
             cmdButtons = MessageBoxButtons.YesNo
             Me.BringToFront()
-            response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+            response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
             If response = DialogResult.Yes Then
                 mnuToolsInstallDevice_Click(Nothing, Nothing)
                 stCaption = "Confirm successful device software installation"
                 stPrompt = "Check your device and try again?"
                 cmdButtons = MessageBoxButtons.RetryCancel
                 Me.BringToFront()
-                response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+                response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                 If Not response = DialogResult.Retry Then
                     myStatus("Device Sync reset aborted")
                     m_rapi.Disconnect()
                     myStoppingThread()
-                    myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                    myNotifyIcon.Text = "Not Synchronized"
-                    lblSynced.Text = "Not Synchronized"
+                    mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                    mySetLabel(lblSynced, "Not Synchronized")
                     myLogClose()
                     Exit Sub
                 End If
@@ -97,9 +94,8 @@ Partial Public Class mGALSync
                 myStatus("Device Sync reset aborted")
                 m_rapi.Disconnect()
                 myStoppingThread()
-                myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Exit Sub
             End If
@@ -136,21 +132,20 @@ Partial Public Class mGALSync
                     stPrompt = "An older version of mGALSync device software was found on your mobile device." & vbCr & vbCr & "Upgrade device software?"
                     cmdButtons = MessageBoxButtons.YesNo
                     Me.BringToFront()
-                    response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+                    response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                     If response = DialogResult.Yes Then
                         mnuToolsInstallDevice_Click(Nothing, Nothing)
                         stCaption = "Confirm successful device software installation"
                         stPrompt = "Check your device and try again?"
                         cmdButtons = MessageBoxButtons.RetryCancel
                         Me.BringToFront()
-                        response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+                        response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                         If Not response = DialogResult.Retry Then
                             myStatus("Device Sync reset aborted")
                             m_rapi.Disconnect()
                             myStoppingThread()
-                            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                            myNotifyIcon.Text = "Not Synchronized"
-                            lblSynced.Text = "Not Synchronized"
+                            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                            mySetLabel(lblSynced, "Not Synchronized")
                             myLogClose()
                             Exit Sub
                         End If
@@ -159,9 +154,8 @@ Partial Public Class mGALSync
                         myStatus("Device Sync reset aborted")
                         m_rapi.Disconnect()
                         myStoppingThread()
-                        myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                        myNotifyIcon.Text = "Not Synchronized"
-                        lblSynced.Text = "Not Synchronized"
+                        mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                        mySetLabel(lblSynced, "Not Synchronized")
                         myLogClose()
                         Exit Sub
                     End If
@@ -201,12 +195,11 @@ Partial Public Class mGALSync
         Catch
             myStatus("Outlook logon failed")
             Me.BringToFront()
-            MessageBox.Show(Me, "Error: " & Err.Description & " No: " & Err.Number.ToString)
+            myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End Try
@@ -329,9 +322,8 @@ Partial Public Class mGALSync
                 If m_rapi.DevicePresent = False Then
                     myStatus("Device Sync aborted")
                     myStoppingThread()
-                    myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                    myNotifyIcon.Text = "Not Synchronized"
-                    lblSynced.Text = "Not Synchronized"
+                    mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                    mySetLabel(lblSynced, "Not Synchronized")
                     myLogClose()
                     Exit Sub
                 End If
@@ -348,9 +340,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End Try
@@ -371,7 +362,7 @@ Partial Public Class mGALSync
             stPrompt = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             cmdButtons = MessageBoxButtons.OK
             Me.BringToFront()
-            response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             myStatus("Logging off Outlook...")
             Try
                 objSession.Logoff()
@@ -381,9 +372,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End Try
@@ -396,7 +386,7 @@ Partial Public Class mGALSync
             stPrompt = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             cmdButtons = MessageBoxButtons.OK
             Me.BringToFront()
-            response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             myStatus("Logging off Outlook...")
             Try
                 objSession.Logoff()
@@ -406,9 +396,8 @@ Partial Public Class mGALSync
             End Try
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End If
@@ -602,9 +591,8 @@ Partial Public Class mGALSync
             If m_rapi.DevicePresent = False Then
                 myStatus("Device Sync aborted")
                 myStoppingThread()
-                myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Exit Sub
             End If
@@ -622,9 +610,8 @@ Partial Public Class mGALSync
                 End Try
                 myStatus("Device Sync aborted")
                 myStoppingThread()
-                myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Exit Sub
             End If
@@ -637,7 +624,7 @@ Partial Public Class mGALSync
             stPrompt = "This Address List contains " & intAddressListEntries.ToString & " entries and may take several minutes to process. Proceed?"
             cmdButtons = MessageBoxButtons.YesNo
             Me.BringToFront()
-            response = MessageBox.Show(Me, stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             If response = DialogResult.No Then
                 myStatus("Logging off Outlook...")
                 Try
@@ -648,9 +635,8 @@ Partial Public Class mGALSync
                 End Try
                 myStatus("Device Sync aborted")
                 myStoppingThread()
-                myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-                myNotifyIcon.Text = "Not Synchronized"
-                lblSynced.Text = "Not Synchronized"
+                mySetTray("mGALSync16grey.ico", "Not Synchronized")
+                mySetLabel(lblSynced, "Not Synchronized")
                 myLogClose()
                 Exit Sub
             End If
@@ -700,9 +686,8 @@ Partial Public Class mGALSync
             myStatus("Error... ActiveSync not connected")
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End If
@@ -1264,9 +1249,8 @@ SkipRecord:
         If m_rapi.DevicePresent = False Then
             myStatus("Device Sync aborted")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Not Synchronized"
-            lblSynced.Text = "Not Synchronized"
+            mySetTray("mGALSync16grey.ico", "Not Synchronized")
+            mySetLabel(lblSynced, "Not Synchronized")
             myLogClose()
             Exit Sub
         End If
@@ -1339,9 +1323,8 @@ SkipRecord:
             End If
             myStatus("Device Sync complete!")
             myStoppingThread()
-            myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16grey.ico")
-            myNotifyIcon.Text = "Synchronized"
-            lblSynced.Text = "Synchronized"
+            mySetTray("mGALSync16grey.ico", "Synchronized")
+            mySetLabel(lblSynced, "Synchronized")
             myLogClose()
             Exit Sub
         End If
@@ -1429,7 +1412,7 @@ SkipRecord:
             Dim stLastSyncSuccess As String = dtLastSyncSuccess.ToString
             regkey2.SetValue("LastSyncSuccess", stLastSyncSuccess)
             myLog("[LastSync: " & stLastSyncSuccess & "]")
-            lblLastSync.Text = "Last Sync: " & stLastSyncSuccess
+            mySetLabel(lblLastSync, "Last Sync: " & stLastSyncSuccess)
         Catch
         End Try
         regkey2.Close()
@@ -1438,9 +1421,8 @@ SkipRecord:
         myStatus("Device Sync complete! Check device for progress...")
         myStoppingThread()
         ' The normal icon is set only on this path, after the data was sent.
-        myNotifyIcon.Icon = New System.Drawing.Icon(Me.GetType, "mGALSync16.ico")
-        myNotifyIcon.Text = "Synchronized"
-        lblSynced.Text = "Synchronized"
+        mySetTray("mGALSync16.ico", "Synchronized")
+        mySetLabel(lblSynced, "Synchronized")
         myLogClose()
 
     End Sub
