@@ -4,8 +4,6 @@
 ' its file name in that folder: "\mGALDelete.dat" is the file named \mGALDelete.dat there. No
 ' program is started on the device: the device program is started by hand with that folder as its
 ' current folder, and picks up the files on its next tick.
-Option Strict On
-Option Explicit On
 Imports System.IO
 Imports System.Threading
 

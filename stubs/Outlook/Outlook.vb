@@ -2,8 +2,6 @@
 ' NameSpace, MailItem, Attachments), with only the members the desktop program calls. It works on
 ' the same Outlook profile as the MAPI library's stand-in (Profile.vb), with the same logon rule;
 ' a displayed mail is kept in the profile's Drafts folder.
-Option Strict On
-Option Explicit On
 Imports System.Collections.Generic
 Imports System.IO
 Imports OutlookStandIn

@@ -13,8 +13,6 @@
 '                     kept beside it as "MailN name").
 ' A missing file is an empty one. Lines starting with # and blank lines are ignored. A backslash,
 ' carriage return or line feed in a value is written as \\, \r or \n.
-Option Strict On
-Option Explicit On
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text

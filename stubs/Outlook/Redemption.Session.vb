@@ -2,8 +2,6 @@
 ' RDOFolder, SafeItems, RDOContactItem, SafeContactItem, MAPIUtils), with only the members the
 ' desktop program calls. The session works on the Outlook profile of Profile.vb: Logon reads its
 ' Contacts folder (Contacts.txt), and every Save and Delete rewrites that file.
-Option Strict On
-Option Explicit On
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Reflection

@@ -4,8 +4,6 @@
 ' (Profile.vb); an address list gives its entries in display-name order. A table reads the entries
 ' of an address list or the contacts of a folder: its rows are taken when it is restricted or
 ' positioned (GoToFirst), and a property a row lacks reads as an Int32 error value.
-Option Strict On
-Option Explicit On
 Imports System.Collections.Generic
 Imports System.IO
 Imports OutlookStandIn
