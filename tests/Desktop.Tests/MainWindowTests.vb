@@ -116,6 +116,18 @@ Public Class MainWindowTests
         Assert.Equal("Hide Details", myLink.Text)
     End Sub
 
+    <Fact>
+    Public Sub AboutOpensAsADialogAndExitEndsTheProgram()
+        Start(False)
+        Using myDialogs As New Dialogs("OK")
+            Control(Of MenuItem)("mnuHelpAbout").PerformClick()
+            Assert.Equal({"About GALSync"}, myDialogs.Seen)
+        End Using
+        Control(Of MenuItem)("mnuExit").PerformClick()
+        Assert.False(Control(Of NotifyIcon)("myNotifyIcon").Visible)
+        Assert.False(myForm.Visible)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         TestEnvironment.Close(myForm)
     End Sub

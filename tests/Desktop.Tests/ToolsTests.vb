@@ -73,6 +73,20 @@ Public Class ToolsTests
     End Function
 
     <Fact>
+    Public Sub InstallWithoutTheDeviceProgramBesideTheDesktopSaysSoAndCopiesNothing()
+        ' Under the test host the program's folder (Application.StartupPath) holds no Device folder.
+        Dim myDevice As String = Path.Combine(myFolder, "device")
+        Directory.CreateDirectory(myDevice)
+        myForm = TestEnvironment.Start(myDevice, Path.Combine(myFolder, "no profile"))
+        Using myDialogs As New Dialogs("OK")
+            TestEnvironment.CallPrivate(myForm, "mnuToolsInstallDevice_Click", Nothing, Nothing)
+            Assert.Equal({"Install device software"}, myDialogs.Seen)
+        End Using
+        Assert.Empty(Directory.GetFiles(myDevice))
+        Assert.Contains("Device software not found", StatusLines())
+    End Sub
+
+    <Fact>
     Public Sub DeviceResetSendsTheResetFileToTheDevice()
         Dim myDevice As String = Path.Combine(myFolder, "device")
         Directory.CreateDirectory(myDevice)
