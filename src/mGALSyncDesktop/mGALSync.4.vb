@@ -142,7 +142,7 @@ Partial Public Class mGALSync
             ' aborting.
             myStatus("Outlook logon failed")
 
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             ' Inside a Catch, the VB Err object holds the description and number of the exception
             ' just caught.
             myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
@@ -183,7 +183,7 @@ Partial Public Class mGALSync
                     If rdoAddressList.Name <> "" And rdoAddressList.Name <> Nothing Then
                         myListCount = myListCount + 1
                         myStatus("Address List " & i.ToString & ": '" & rdoAddressList.Name & "'")
-                        Me.StatusBar.Text = "Counting Address Lists..."
+                        mySetLabel(StatusBar, "Counting Address Lists...")
                     End If
 
                     'stAddressList either has a value or is blank
@@ -250,7 +250,7 @@ Partial Public Class mGALSync
             myLog("[Address List object set]")
         Catch
             myStatus("Failed to open Address List...")
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             Dim myTitle, myMessage As String
             Dim myButtonStyle As MessageBoxButtons
             Dim myResult As DialogResult
@@ -259,7 +259,7 @@ Partial Public Class mGALSync
             myMessage = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             myButtonStyle = MessageBoxButtons.OK
 
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             myStatus("Logging off Outlook...")
@@ -295,7 +295,7 @@ Partial Public Class mGALSync
             myMessage = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             myButtonStyle = MessageBoxButtons.OK
 
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             myStatus("Logging off Outlook...")
@@ -609,7 +609,7 @@ Partial Public Class mGALSync
                 End If
 
                 'update the status every iteration
-                StatusBar.Text = "Found " & myGALEntryCounter.ToString & " filtered Address List entries out of " & myGALEntryCounter2.ToString
+                mySetLabel(StatusBar, "Found " & myGALEntryCounter.ToString & " filtered Address List entries out of " & myGALEntryCounter2.ToString)
 
                 myFilterRow = rdoGALMAPITable.GetRow()
 
@@ -649,7 +649,7 @@ Partial Public Class mGALSync
             myMessage = "This Address List contains " & myGALEntryCounter.ToString & " entries and may take several minutes to process. Proceed?"
             myButtonStyle = MessageBoxButtons.YesNo
 
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             myResult = myMessageBox(myMessage, myTitle, myButtonStyle, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
 
             ' Only No aborts; Yes continues with the sync.
@@ -691,7 +691,7 @@ Partial Public Class mGALSync
             myLog("[" & rdoFolder.Items.Count.ToString & " Contacts found]")
         Catch
             myStatus("Failed to open Contacts folder")
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
             myStatus("Logging off Outlook...")
             Try
@@ -1172,7 +1172,7 @@ Partial Public Class mGALSync
                     ' This counts contacts examined. The "new" and "updated" figures are still 0
                     ' in this pass.
                     myiterator = myiterator + 1
-                    StatusBar.Text = myNewCounter.ToString & " new, " & myUpdatedCounter.ToString & " updated, " & myRemovedCounter.ToString & " removed of " & myiterator.ToString & " out of " & myMaxCount.ToString
+                    mySetLabel(StatusBar, myNewCounter.ToString & " new, " & myUpdatedCounter.ToString & " updated, " & myRemovedCounter.ToString & " removed of " & myiterator.ToString & " out of " & myMaxCount.ToString)
                     myLog(StatusBar.Text)
                     myRowPR = rdoPRContact.GetRow
 
@@ -2316,7 +2316,7 @@ Partial Public Class mGALSync
             ' Counted for both added and updated entries, and for entries without a display name.
             ' The total is shown against myGALEntryCounter.
             myCounter = myCounter + 1
-            StatusBar.Text = myNewCounter.ToString & " new, " & myUpdatedCounter.ToString & " updated, " & myRemovedCounter.ToString & " removed of " & myCounter.ToString & " out of " & myGALEntryCounter.ToString
+            mySetLabel(StatusBar, myNewCounter.ToString & " new, " & myUpdatedCounter.ToString & " updated, " & myRemovedCounter.ToString & " removed of " & myCounter.ToString & " out of " & myGALEntryCounter.ToString)
 NextEntry:
             ' Filtered-out entries jump to this read, so the cursor always advances.
             myRow = rdoAddresses.GetRow()
@@ -2335,7 +2335,7 @@ NextEntry:
 
         End Try
 
-        Me.ListBox1.Focus()
+        Me.Invoke(New MethodInvoker(AddressOf ListBox1.Focus))
 
         myLog("[Opening Registry key...]")
         ' The sync time is stored only when this point is reached. A failed write is ignored, and

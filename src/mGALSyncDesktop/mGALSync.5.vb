@@ -52,7 +52,7 @@ Partial Public Class mGALSync
             stCaption = "Warning: Device Not Connected"
             stPrompt = "Device must be connected to perform a Device Sync reset." & vbCr & vbCr & "Connect your device and try again?"
             cmdButtons = MessageBoxButtons.RetryCancel
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
             If Not response = DialogResult.Retry Then
                 myStatus("Device Sync reset aborted")
@@ -72,14 +72,14 @@ Partial Public Class mGALSync
             stCaption = "Confirm device software installation"
             stPrompt = "mGALSync device software was not found on your mobile device." & vbCr & vbCr & "Install device software?"
             cmdButtons = MessageBoxButtons.YesNo
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
             If response = DialogResult.Yes Then
                 mnuToolsInstallDevice_Click(Nothing, Nothing)
                 stCaption = "Confirm successful device software installation"
                 stPrompt = "Check your device and try again?"
                 cmdButtons = MessageBoxButtons.RetryCancel
-                Me.BringToFront()
+                Me.Invoke(New MethodInvoker(AddressOf BringToFront))
                 response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                 If Not response = DialogResult.Retry Then
                     myStatus("Device Sync reset aborted")
@@ -131,14 +131,14 @@ Partial Public Class mGALSync
                     stCaption = "Confirm device software upgrade"
                     stPrompt = "An older version of mGALSync device software was found on your mobile device." & vbCr & vbCr & "Upgrade device software?"
                     cmdButtons = MessageBoxButtons.YesNo
-                    Me.BringToFront()
+                    Me.Invoke(New MethodInvoker(AddressOf BringToFront))
                     response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                     If response = DialogResult.Yes Then
                         mnuToolsInstallDevice_Click(Nothing, Nothing)
                         stCaption = "Confirm successful device software installation"
                         stPrompt = "Check your device and try again?"
                         cmdButtons = MessageBoxButtons.RetryCancel
-                        Me.BringToFront()
+                        Me.Invoke(New MethodInvoker(AddressOf BringToFront))
                         response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                         If Not response = DialogResult.Retry Then
                             myStatus("Device Sync reset aborted")
@@ -194,7 +194,7 @@ Partial Public Class mGALSync
             myLog("[MAPI Session object set]")
         Catch
             myStatus("Outlook logon failed")
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             myMessageBox("Error: " & Err.Description & " No: " & Err.Number.ToString)
             myStatus("Device Sync aborted")
             myStoppingThread()
@@ -296,7 +296,7 @@ Partial Public Class mGALSync
                     If Not objAddressList.Name = "" And Not objAddressList.Name = Nothing Then
                         intAddressListsCount = intAddressListsCount + 1
                         myStatus("Address List " & intAddressLists.ToString & ": '" & objAddressList.Name & "'")
-                        StatusBar.Text = "Counting Address Lists..."
+                        mySetLabel(StatusBar, "Counting Address Lists...")
                     End If
                     If stAddressList = "" Or stAddressList = Nothing Then 'If the user has deleted or hasn't previously set AddressList value
                         ' With no stored name, a list with one of these names is chosen. Setting
@@ -361,7 +361,7 @@ Partial Public Class mGALSync
             stCaption = "Warning: Address List not available"
             stPrompt = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             cmdButtons = MessageBoxButtons.OK
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             myStatus("Logging off Outlook...")
             Try
@@ -385,7 +385,7 @@ Partial Public Class mGALSync
             stCaption = "Warning: Address List not available"
             stPrompt = "The Address List '" & stAddressList & "' is currently not available." & vbCrLf & vbCrLf & "Perhaps this Address List can only accessed when Outlook is working online? Try connecting Outlook or select a different Address List."
             cmdButtons = MessageBoxButtons.OK
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             myStatus("Logging off Outlook...")
             Try
@@ -584,7 +584,7 @@ Partial Public Class mGALSync
                 If (hasFilter = True And negatedFilter = 0) Or (hasFilter = True And negatedFilter = 1) Then
                     intAddressListEntries = intAddressListEntries + 1
                 End If
-                StatusBar.Text = "Found " & intAddressListEntries.ToString & " filtered Address List entries of " & intX.ToString
+                mySetLabel(StatusBar, "Found " & intAddressListEntries.ToString & " filtered Address List entries of " & intX.ToString)
                 row = table.GetRow()
             Loop Until row Is Nothing
             myLog("[Filtering: Finished looping through Address List MAPITable]")
@@ -623,7 +623,7 @@ Partial Public Class mGALSync
             stCaption = "Warning: Large Address List"
             stPrompt = "This Address List contains " & intAddressListEntries.ToString & " entries and may take several minutes to process. Proceed?"
             cmdButtons = MessageBoxButtons.YesNo
-            Me.BringToFront()
+            Me.Invoke(New MethodInvoker(AddressOf BringToFront))
             response = myMessageBox(stPrompt, stCaption, cmdButtons, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             If response = DialogResult.No Then
                 myStatus("Logging off Outlook...")
@@ -1170,9 +1170,9 @@ Partial Public Class mGALSync
                 'Increase the counter and display progress
                 intRecord = intRecord + 1
                 If intFullDetails = 1 Then
-                    StatusBar.Text = "Reading Address List entries (Full Details): " & intRecord.ToString
+                    mySetLabel(StatusBar, "Reading Address List entries (Full Details): " & intRecord.ToString)
                 Else
-                    StatusBar.Text = "Reading Address List entries (No Details): " & intRecord.ToString
+                    mySetLabel(StatusBar, "Reading Address List entries (No Details): " & intRecord.ToString)
                 End If
 
                 If File.Exists(stBAKPath) = True Then
@@ -1395,7 +1395,7 @@ SkipRecord:
             Catch
             End Try
         End If
-        Me.ListBox1.Focus()
+        Me.Invoke(New MethodInvoker(AddressOf ListBox1.Focus))
 
         'Save the time of sync
         myLog("[Opening Registry key...]")

@@ -1,12 +1,14 @@
 ''' <summary>
 ''' Answers the message boxes and input boxes that a handler shows on the test's thread: a timer
 ''' ticks inside their modal loop, types a given answer into an input box and presses the button
-''' named by the next answer. The captions of the dialogs answered are kept in Seen.
+''' named by the next answer, or hands the dialog to a given fill, which sets its fields and presses
+''' its button. The captions of the dialogs answered are kept in Seen.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
 
     Private ReadOnly myAnswers As Queue(Of String)
+    Private myFill As Action(Of Form)
     Private WithEvents myTimer As New Timer With {.Interval = 100}
     Public ReadOnly Seen As New List(Of String)
 
@@ -15,8 +17,20 @@ Public Class Dialogs
         myTimer.Start()
     End Sub
 
+    Public Sub New(ByVal fill As Action(Of Form))
+        Me.New()
+        myFill = fill
+    End Sub
+
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles myTimer.Tick
         For Each myForm As Form In Application.OpenForms
+            If myForm.Modal AndAlso myForm.Visible AndAlso myFill IsNot Nothing Then
+                Seen.Add(myForm.Text)
+                Dim fill As Action(Of Form) = myFill
+                myFill = Nothing
+                fill(myForm)
+                Return
+            End If
             If myForm.Modal AndAlso myForm.Visible AndAlso myAnswers.Count > 0 Then
                 Seen.Add(myForm.Text)
                 Dim myAnswer As String = myAnswers.Dequeue()

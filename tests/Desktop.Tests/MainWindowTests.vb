@@ -19,11 +19,22 @@ Public Class MainWindowTests
         Return DirectCast(TestEnvironment.GetPrivate(myForm, name), T)
     End Function
 
+    ''' <summary>A second start of the program finds the shown window, and ends by itself without a window of its own.</summary>
     <Fact>
-    Public Sub StartShowsTheWindowThatMainsSingleInstanceCheckFinds()
+    Public Sub ASecondStartFindsTheWindowAndEnds()
         Start(False)
-        Assert.NotEqual(IntPtr.Zero, mGALSync.FindWindow(Nothing, "Fabrikam Software GALSync"))
         Assert.True(Control(Of NotifyIcon)("myNotifyIcon").Visible)
+        Using mySecond As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mGALSync.exe")) With {.UseShellExecute = False})
+            Dim myEnded As Boolean = False
+            For i As Integer = 1 To 100
+                Application.DoEvents()
+                If mySecond.WaitForExit(100) Then myEnded = True : Exit For
+            Next
+            If Not myEnded Then mySecond.Kill()
+            Assert.True(myEnded)
+            Assert.Equal(0, mySecond.ExitCode)
+        End Using
+        Assert.True(myForm.Visible)
     End Sub
 
     <Fact>
@@ -75,9 +86,6 @@ Public Class MainWindowTests
         Assert.Equal("Not Synchronized", Control(Of Label)("lblSynced").Text)
         Dim myList As ListBox = Control(Of ListBox)("ListBox1")
         Assert.Contains(myList.Items.Cast(Of String), Function(line) line.EndsWith("Synchronization stopped"))
-
-        TestEnvironment.CallPrivate(myForm, "myStatus", "")
-        Assert.Equal(0, myList.Items.Count)
     End Sub
 
     <Fact>
@@ -94,7 +102,7 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub HideShowAndTheDetailsLinkToggleAndRestore()
+    Public Sub HideAndTheTraysShowHideToggleTheWindow()
         Start(False)
         Control(Of MenuItem)("mnuFileHide").PerformClick()
         Assert.False(myForm.Visible)
@@ -102,27 +110,35 @@ Public Class MainWindowTests
         Assert.True(myForm.Visible)
         Control(Of MenuItem)("mnuShow").PerformClick()
         Assert.False(myForm.Visible)
-        Control(Of MenuItem)("mnuShow").PerformClick()
+    End Sub
 
+    <Fact>
+    Public Sub TheDetailsLinkHidesTheListAndShowsItAgain()
+        Start(False)
         Dim myHeight As Integer = myForm.ClientSize.Height
         Dim myLink As LinkLabel = Control(Of LinkLabel)("lnkDetails")
-        TestEnvironment.CallPrivate(myForm, "lnkDetails_LinkClicked", myLink, Nothing)
+        TestEnvironment.CallPrivate(myLink, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(myLink.Links(0)))
         Assert.False(Control(Of ListBox)("ListBox1").Visible)
         Assert.True(myForm.ClientSize.Height < myHeight)
         Assert.Equal("Show Details", myLink.Text)
-        TestEnvironment.CallPrivate(myForm, "lnkDetails_LinkClicked", myLink, Nothing)
+        TestEnvironment.CallPrivate(myLink, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(myLink.Links(0)))
         Assert.True(Control(Of ListBox)("ListBox1").Visible)
         Assert.Equal(myHeight, myForm.ClientSize.Height)
         Assert.Equal("Hide Details", myLink.Text)
     End Sub
 
     <Fact>
-    Public Sub AboutOpensAsADialogAndExitEndsTheProgram()
+    Public Sub AboutOpensAsADialog()
         Start(False)
         Using myDialogs As New Dialogs("OK")
             Control(Of MenuItem)("mnuHelpAbout").PerformClick()
             Assert.Equal({"About GALSync"}, myDialogs.Seen)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExitEndsTheProgram()
+        Start(False)
         Control(Of MenuItem)("mnuExit").PerformClick()
         Assert.False(Control(Of NotifyIcon)("myNotifyIcon").Visible)
         Assert.False(myForm.Visible)

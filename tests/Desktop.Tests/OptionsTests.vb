@@ -1,5 +1,6 @@
 Imports System.IO
 Imports mGALSyncDesktop
+Imports mGALSyncDesktop.mGALSync
 
 ''' <summary>The Options dialog (job D8), driven through its own controls and handlers.</summary>
 Public Class OptionsTests
@@ -10,39 +11,48 @@ Public Class OptionsTests
         Return options
     End Function
 
-    Private Shared Function Ctl(Of T As Control)(ByVal options As frmOptions, ByVal name As String) As T
+    Private Shared Function Ctl(Of T As Control)(ByVal options As Form, ByVal name As String) As T
         Return CType(options.Controls.Find(name, True)(0), T)
     End Function
 
     <Fact>
-    Public Sub OKStoresWhatTheSyncsReadAndReopensWithIt()
-        Dim profile As String = Reset()
-        File.WriteAllText(Path.Combine(profile, "AddressLists.txt"), "[Address List] Global Address List" & vbLf & "[Address List] Sales List" & vbLf)
-        Environment.SetEnvironmentVariable("OUTLOOK_STANDIN_DIR", profile)
-        Using options As frmOptions = OpenOptions()
-            Dim cboAddressList As ComboBox = Ctl(Of ComboBox)(options, "cboAddressList")
-            Assert.Equal(New Object() {"", "Global Address List", "Sales List"}, cboAddressList.Items.Cast(Of Object)().ToArray())
-            cboAddressList.SelectedItem = "Sales List"
-            Ctl(Of RadioButton)(options, "optFullDetails").Checked = True
-            Ctl(Of ComboBox)(options, "cboSensitivity").SelectedIndex = 2
-            Ctl(Of NumericUpDown)(options, "nudWarnWhenGALSizeExceeds").Value = 250
-            Ctl(Of CheckBox)(options, "chkAdditionalCategory").Checked = True
-            Ctl(Of ComboBox)(options, "cboAdditionalCategoryField").SelectedItem = "Department"
-            Ctl(Of ComboBox)(options, "cboFilterField").SelectedItem = "Company"
-            Ctl(Of ComboBox)(options, "cboFilterCondition").SelectedItem = "contains"
-            Ctl(Of TextBox)(options, "txtFilterValue").Text = "Sales"
-            CallPrivate(options, "btnAddFilter_Click", Nothing, EventArgs.Empty)
-            CallPrivate(options, "btnOK_Click", Nothing, EventArgs.Empty)
-        End Using
+    Public Sub OKStoresWhatTheNextSyncUsesAndReopensWithIt()
+        Dim folder As String = Reset()
+        Dim profile As String = OutlookProfile.Create(folder)
+        OutlookProfile.AddAddressList(profile, "Global Address List", {PR_DISPLAY_NAME, "Gil Grey", PR_COMPANY_NAME, "Sales Ltd"})
+        OutlookProfile.AddAddressList(profile, "Sales List", {PR_DISPLAY_NAME, "Ann Lee", PR_COMPANY_NAME, "Sales Ltd", PR_DEPARTMENT_NAME, "Export", PR_LOCALITY, "Leeds"}, {PR_DISPLAY_NAME, "Bob Marsh", PR_COMPANY_NAME, "Other Ltd"})
+        Dim form As mGALSync = Start(Path.Combine(folder, "no device"), profile)
+        Dim lists As Object() = Nothing
+        Try
+            Using myDialogs As New Dialogs(
+                Sub(options)
+                    Dim cboAddressList As ComboBox = Ctl(Of ComboBox)(options, "cboAddressList")
+                    lists = cboAddressList.Items.Cast(Of Object)().ToArray()
+                    cboAddressList.SelectedItem = "Sales List"
+                    Ctl(Of RadioButton)(options, "optFullDetails").Checked = True
+                    Ctl(Of ComboBox)(options, "cboSensitivity").SelectedIndex = 2
+                    Ctl(Of NumericUpDown)(options, "nudWarnWhenGALSizeExceeds").Value = 250
+                    Ctl(Of CheckBox)(options, "chkAdditionalCategory").Checked = True
+                    Ctl(Of ComboBox)(options, "cboAdditionalCategoryField").SelectedItem = "Department"
+                    Ctl(Of ComboBox)(options, "cboFilterField").SelectedItem = "Company"
+                    Ctl(Of ComboBox)(options, "cboFilterCondition").SelectedItem = "contains"
+                    Ctl(Of TextBox)(options, "txtFilterValue").Text = "Sales"
+                    Ctl(Of Button)(options, "btnAddFilter").PerformClick()
+                    Ctl(Of Button)(options, "btnOK").PerformClick()
+                End Sub)
+                GetPrivate(form, "btnOptions").PerformClick()
+                Assert.Equal({"Options"}, myDialogs.Seen)
+            End Using
+            RunJob(form, "btnSyncPC")
+        Finally
+            Close(form)
+        End Try
+        Assert.Equal(New Object() {"", "Global Address List", "Sales List"}, lists)
 
-        Assert.Equal("Sales List", GetSetting("AddressList"))
-        Assert.Equal(1, GetSetting("DefaultInformationIsFull"))
-        Assert.Equal(2, GetSetting("Sensitivity"))
-        Assert.Equal(250, GetSetting("WarnWhenGALSizeExceeds"))
-        Assert.Equal(1, GetSetting("AdditionalCategory"))
-        Assert.Equal("Department", GetSetting("AdditionalCategoryField"))
-        Assert.Equal(1, GetSetting("Filters"))
-        Assert.Equal("Company" & vbTab & "contains" & vbTab & "Sales", GetSetting("Filter0"))
+        Dim ann As Dictionary(Of String, String) = OutlookProfile.ReadContacts(profile).Single()
+        Assert.Equal("GAL, Export", ann("Categories"))
+        Assert.Equal("Leeds", ann("BusinessAddressCity"))
+        Assert.Equal("2", ann("Sensitivity"))
 
         Using options As frmOptions = OpenOptions()
             Assert.Equal("Sales List", Ctl(Of ComboBox)(options, "cboAddressList").Text)

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports mGALSyncDesktop.mGALSync
 
-''' <summary>Job D3: mySyncDevice sends the new, changed and removed entries to the docked device (issue 5).</summary>
+''' <summary>Job D3: the device sync sends the new, changed and removed entries to the docked device (issue 5).</summary>
 Public Class SyncDeviceTests
     Private Shared ReadOnly Ann As Object() = {PR_DISPLAY_NAME, "Ann Lee", PR_GIVEN_NAME, "Ann", PR_SURNAME, "Lee", PR_BUSINESS_TELEPHONE_NUMBER, "0101", PR_SMTP_ADDRESS, "ann.lee@example.com", PR_DEPARTMENT_NAME, "Sales"}
     Private Shared ReadOnly Bob As Object() = {PR_DISPLAY_NAME, "Bob Marsh", PR_GIVEN_NAME, "Bob", PR_SURNAME, "Marsh", PR_BUSINESS_TELEPHONE_NUMBER, "0202", PR_SMTP_ADDRESS, "bob.marsh@example.com", PR_DEPARTMENT_NAME, "Sales"}
@@ -47,11 +47,11 @@ Public Class SyncDeviceTests
         Return If(File.Exists(DeviceFile(devicePath)), File.ReadAllLines(DeviceFile(devicePath)), Nothing)
     End Function
 
-    ''' <summary>Runs the sync as the Sync button's thread does, and gives back its status lines.</summary>
-    Private Function Sync() As List(Of String)
-        Dim form As New mGALSyncDesktop.mGALSync()
+    ''' <summary>Starts the window on the docked device, clicks the control that starts the sync, and gives back its status lines.</summary>
+    Private Function Sync(Optional ByVal control As String = "btnSyncDevice") As List(Of String)
+        Dim form As mGALSyncDesktop.mGALSync = TestEnvironment.Start(myDevice, Environment.GetEnvironmentVariable("OUTLOOK_STANDIN_DIR"))
         Try
-            TestEnvironment.CallPrivate(form, "mySyncDevice")
+            TestEnvironment.RunJob(form, control)
             Return CType(TestEnvironment.GetPrivate(form, "ListBox1"), ListBox).Items.Cast(Of String)().ToList()
         Finally
             TestEnvironment.Close(form)
@@ -74,15 +74,17 @@ Public Class SyncDeviceTests
         Assert.NotNull(TestEnvironment.GetSetting("LastSyncSuccess"))
     End Sub
 
+    ''' <summary>The tray's Synchronize syncs the device while one is docked, and leaves Outlook's contacts alone.</summary>
     <Fact>
     Public Sub SyncAgainstTheBAKSendsChangedAndNewEntriesAndChangedAndMissingNames()
         Dock({Ann, BobMoved, David})
         File.WriteAllLines(DeviceFile("\mGALNoDetails.bak"), {AnnLine, BobLine, CarlaLine})
 
-        Sync()
+        Sync("mnuSync")
 
         Assert.Equal({BobMovedLine, DavidLine}, ReadDevice("\mGALNoDetails.dat"))
         Assert.Equal({"Bob Marsh", "Carla Diaz"}, ReadDevice("\mGALDelete.dat"))
+        Assert.Empty(OutlookProfile.ReadContacts(Environment.GetEnvironmentVariable("OUTLOOK_STANDIN_DIR")))
     End Sub
 
     ''' <summary>Without the changed entry's name in the DEL file, the device would keep its old contact too.</summary>
@@ -91,7 +93,7 @@ Public Class SyncDeviceTests
         Dock({Ann, BobMoved})
         File.WriteAllLines(DeviceFile("\mGALNoDetails.bak"), {AnnLine, BobLine})
 
-        Sync()
+        Sync("mnuFileSyncDevice")
 
         Assert.Equal({BobMovedLine}, ReadDevice("\mGALNoDetails.dat"))
         Assert.Equal({"Bob Marsh"}, ReadDevice("\mGALDelete.dat"))

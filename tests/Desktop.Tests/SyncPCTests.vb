@@ -1,7 +1,7 @@
 Imports System.IO
 Imports mGALSyncDesktop.mGALSync
 
-''' <summary>Job D2: mySyncPC copies the address list into the Outlook contacts (issue 4).</summary>
+''' <summary>Job D2: the Outlook sync copies the address list into the Outlook contacts (issue 4).</summary>
 Public Class SyncPCTests
     Private Shared ReadOnly Ann As Object() = {PR_DISPLAY_NAME, "Ann Lee", PR_GIVEN_NAME, "Ann", PR_SURNAME, "Lee", PR_SMTP_ADDRESS, "ann.lee@example.com", PR_BUSINESS_TELEPHONE_NUMBER, "0101", PR_DEPARTMENT_NAME, "Sales"}
     Private Shared ReadOnly Bob As Object() = {PR_DISPLAY_NAME, "Bob Marsh", PR_GIVEN_NAME, "Bob", PR_SURNAME, "Marsh", PR_SMTP_ADDRESS, "bob.marsh@example.com", PR_BUSINESS_TELEPHONE_NUMBER, "0202", PR_DEPARTMENT_NAME, "Sales"}
@@ -17,13 +17,16 @@ Public Class SyncPCTests
         Return profile
     End Function
 
-    ''' <summary>Runs the sync as the Sync button's thread does, and gives back its last status line.</summary>
-    Private Function Sync() As String
-        Using form As New mGALSyncDesktop.mGALSync()
-            TestEnvironment.CallPrivate(form, "mySyncPC")
+    ''' <summary>Clicks the control that starts the sync, waits for its thread to end, and gives back its last status line.</summary>
+    Private Function Sync(Optional ByVal control As String = "btnSyncPC") As String
+        Dim form As mGALSyncDesktop.mGALSync = TestEnvironment.Start(Path.Combine(Root, "no device"), Environment.GetEnvironmentVariable("OUTLOOK_STANDIN_DIR"))
+        Try
+            TestEnvironment.RunJob(form, control)
             Dim lines As ListBox.ObjectCollection = CType(TestEnvironment.GetPrivate(form, "ListBox1"), ListBox).Items
             Return CStr(lines(lines.Count - 1))
-        End Using
+        Finally
+            TestEnvironment.Close(form)
+        End Try
     End Function
 
     Private Function Names(ByVal profile As String) As String
@@ -50,6 +53,22 @@ Public Class SyncPCTests
         Assert.NotNull(TestEnvironment.GetSetting("LastSyncSuccess"))
     End Sub
 
+    ''' <summary>A list of hundreds of entries, as real address lists are, in full details after the size question.</summary>
+    <Fact>
+    Public Sub SyncOfHundredsOfEntriesAddsThemAll()
+        Dim profile As String = OutlookProfile.Create(TestEnvironment.Reset())
+        OutlookProfile.AddAddressList(profile, "Global Address List", Enumerable.Range(1000, 600).Select(Function(i) New Object() {PR_DISPLAY_NAME, "Person " & i, PR_SMTP_ADDRESS, "p" & i & "@example.com", PR_DEPARTMENT_NAME, "Sales"}).ToArray())
+        TestEnvironment.SetSettings("DefaultInformationIsFull", 1)
+
+        Using myDialogs As New Dialogs("Yes")
+            Assert.EndsWith("Outlook Sync complete!", Sync())
+            Assert.Equal(1, myDialogs.Seen.Count)
+        End Using
+
+        Assert.Equal(600, OutlookProfile.ReadContacts(profile).Count)
+        Assert.Equal("Sales", OutlookProfile.FindContact(profile, "Person 1599")("Department"))
+    End Sub
+
     ''' <summary>The filters decide both what is added and which GAL contacts stay (on their own stored fields).</summary>
     <Theory>
     <InlineData("Department" & vbTab & "contains" & vbTab & "sal", "Ann Lee, Bob Marsh, Private Friend")>
@@ -60,7 +79,7 @@ Public Class SyncPCTests
         OutlookProfile.AddContact(profile, "FullName", "Carla Diaz", "Categories", "GAL", "Department", "Engineering")
         OutlookProfile.AddContact(profile, "FullName", "Private Friend", "Categories", "Personal")
 
-        Assert.EndsWith("Outlook Sync complete!", Sync())
+        Assert.EndsWith("Outlook Sync complete!", Sync("mnuFileSyncPC"))
 
         Assert.Equal(expected, Names(profile))
     End Sub

@@ -15,6 +15,8 @@ Public Module TestEnvironment
         Dim folder As String = Path.Combine(Path.GetTempPath(), "mGALSyncTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(folder, "registry"))
+        ' A control used from a sync thread throws at once, where in the program it breaks at times.
+        Control.CheckForIllegalCrossThreadCalls = True
         Return folder
     End Function
 
@@ -53,6 +55,16 @@ Public Module TestEnvironment
         Application.DoEvents()
         Return myForm
     End Function
+
+    ''' <summary>Clicks a button or menu item of the window, then pumps its messages until the sync or reset thread it started has ended.</summary>
+    Public Sub RunJob(ByVal myForm As mGALSyncDesktop.mGALSync, ByVal name As String)
+        CallPrivate(GetPrivate(myForm, name), "PerformClick")
+        Dim myEnd As Date = Date.Now.AddMinutes(2)
+        Do While myForm.mySyncThread IsNot Nothing AndAlso myForm.mySyncThread.IsAlive AndAlso Date.Now < myEnd
+            Application.DoEvents()
+        Loop
+        Assert.False(myForm.mySyncThread.IsAlive)
+    End Sub
 
     ''' <summary>
     ''' Hides the window's tray icon, stops its docking events (a later test's device folder would

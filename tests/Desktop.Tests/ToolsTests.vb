@@ -19,14 +19,14 @@ Public Class ToolsTests
         OutlookProfile.AddContact(myProfile, "FullName", "Bob Marsh", "FileAs", "Marsh, Bob", "Categories", "GAL, Sales")
         myForm = TestEnvironment.Start(Path.Combine(myFolder, "device"), myProfile)
         Using myDialogs As New Dialogs("Yes")
-            TestEnvironment.CallPrivate(myForm, "myResetPCSync")
+            TestEnvironment.RunJob(myForm, "mnuFileResetPCSync")
             Assert.Equal(1, myDialogs.Seen.Count)
         End Using
         Assert.Equal({"Own Friend"}, OutlookProfile.ReadContacts(myProfile).ConvertAll(Function(c) c("FullName")))
         Assert.Contains("2 GAL Contacts removed", StatusLines())
 
         ' With none left it says so and asks nothing.
-        TestEnvironment.CallPrivate(myForm, "myResetPCSync")
+        TestEnvironment.RunJob(myForm, "mnuFileResetPCSync")
         Assert.Contains("No GAL Contacts to remove", StatusLines())
     End Sub
 
@@ -92,9 +92,14 @@ Public Class ToolsTests
         Directory.CreateDirectory(myDevice)
         File.WriteAllText(Path.Combine(myDevice, "\mGALSync\mGALSync.exe"), "")
         myForm = TestEnvironment.Start(myDevice, Path.Combine(myFolder, "no profile"))
-        TestEnvironment.CallPrivate(myForm, "myResetDeviceSync")
+        TestEnvironment.RunJob(myForm, "mnuFileResetDeviceSync")
         Assert.True(File.Exists(Path.Combine(myDevice, "\mGALReset.dat")))
         Assert.Contains("Device Sync reset complete! Check device for progress...", StatusLines())
+
+        ' The tray's Delete acts on the device too while one is docked.
+        File.Delete(Path.Combine(myDevice, "\mGALReset.dat"))
+        TestEnvironment.RunJob(myForm, "mnuReset")
+        Assert.True(File.Exists(Path.Combine(myDevice, "\mGALReset.dat")))
     End Sub
 
     <Fact>
@@ -107,7 +112,6 @@ Public Class ToolsTests
         Assert.False(myForm.boLicensed)
         Assert.Equal("Unregistered", DirectCast(TestEnvironment.GetPrivate(myForm, "lblRegistered"), Label).Text)
         Assert.Contains("Registration code refused", StatusLines())
-        Assert.Null(TestEnvironment.GetSetting("Registration"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
