@@ -40,7 +40,7 @@ Public Class OptionsTests
                     Ctl(Of Button)(options, "btnAddFilter").PerformClick()
                     Ctl(Of Button)(options, "btnOK").PerformClick()
                 End Sub)
-                GetPrivate(form, "btnOptions").PerformClick()
+                DirectCast(GetPrivate(form, "btnOptions"), Button).PerformClick()
                 Assert.Equal({"Options"}, myDialogs.Seen)
             End Using
             RunJob(form, "btnSyncPC")

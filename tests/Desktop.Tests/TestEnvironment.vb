@@ -56,9 +56,13 @@ Public Module TestEnvironment
         Return myForm
     End Function
 
-    ''' <summary>Clicks a button or menu item of the window, then pumps its messages until the sync or reset thread it started has ended.</summary>
+    ''' <summary>
+    ''' Clicks a button or menu item of the window, then pumps its messages until the sync or reset
+    ''' thread it started has ended.
+    ''' </summary>
     Public Sub RunJob(ByVal myForm As mGALSyncDesktop.mGALSync, ByVal name As String)
         CallPrivate(GetPrivate(myForm, name), "PerformClick")
+        Assert.NotNull(myForm.mySyncThread)
         Dim myEnd As Date = Date.Now.AddMinutes(2)
         Do While myForm.mySyncThread IsNot Nothing AndAlso myForm.mySyncThread.IsAlive AndAlso Date.Now < myEnd
             Application.DoEvents()
