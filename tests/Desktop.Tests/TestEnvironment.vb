@@ -79,6 +79,10 @@ Public Module TestEnvironment
         DirectCast(GetPrivate(myForm, "myNotifyIcon"), NotifyIcon).Visible = False
         myForm.GetType().GetProperty("m_activesync", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(myForm, Nothing, Nothing)
         myForm.Dispose()
+        ' The window's fonts are freed by the finalizer; libgdiplus frees them safely only while no
+        ' other thread draws, so that is done here rather than during a later test.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
     End Sub
 
     ''' <summary>Calls a private method of the form, as its handlers and threads do.</summary>
