@@ -486,12 +486,14 @@ Partial Public Class mGALSync
         Dim options As New frmOptions
         options.StartPosition = FormStartPosition.CenterParent
         options.ShowDialog()
+        options.Dispose()
     End Sub
 
     Private Sub mnuToolsOptions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuToolsOptions.Click
         Dim options As New frmOptions
         options.StartPosition = FormStartPosition.CenterParent
         options.ShowDialog()
+        options.Dispose()
     End Sub
 
 End Class

@@ -2270,17 +2270,21 @@ Partial Public Class mGALSync
                             .Email1Address = myEmail
                             .Email1AddressType = "SMTP"
 
+                            ' The fields the filters name are stored in both modes, because the
+                            ' remove pass checks a contact's own fields against the filters.
+                            .CompanyName = myCompany
+                            .BusinessAddressCity = myCity
+                            .Department = myDepartment
+                            .BusinessAddressState = myState
+                            .OfficeLocation = myOffice
+                            .BusinessAddressCountry = myCountry
+                            .ManagerName = myManager
+
                             If myDefaultDetails = 1 Then
                                 .BusinessAddressStreet = myAddressString
-                                .CompanyName = myCompany
                                 .JobTitle = myTitleString
-                                .BusinessAddressCity = myCity
-                                .Department = myDepartment
-                                .BusinessAddressState = myState
-                                .OfficeLocation = myOffice
                                 .BusinessAddressPostalCode = myZipString
                                 .AssistantName = myAssistant
-                                .BusinessAddressCountry = myCountry
 
                                 Dim myAddress As String
                                 ' The parts are joined with CR, and missing parts leave empty
@@ -2293,7 +2297,6 @@ Partial Public Class mGALSync
                                 'mGALSync formerly used the wrong OL Address property (HomeAddress instead of BusinessAddress)
                                 .BusinessAddress = myAddress
 
-                                .ManagerName = myManager
                                 .Business2TelephoneNumber = myBusiness2Phone
                                 .BusinessFaxNumber = myFaxNumber
                                 .AssistantTelephoneNumber = myAssistantNumber
@@ -2338,11 +2341,11 @@ NextEntry:
         Me.Invoke(New MethodInvoker(AddressOf ListBox1.Focus))
 
         myLog("[Opening Registry key...]")
-        ' The sync time is stored only when this point is reached. A failed write is ignored, and
-        ' the sync is still reported as complete.
-        myRegKey = Registry.LocalMachine.OpenSubKey(stAppKey, True)
-        myLog("[Registry key opened...]")
+        ' The sync time is stored only when this point is reached. A key that can't be opened for
+        ' writing, or a failed write, is ignored, and the sync is still reported as complete.
         Try
+            myRegKey = Registry.LocalMachine.OpenSubKey(stAppKey, True)
+            myLog("[Registry key opened...]")
             Dim stLastSync As String
             Dim myDate As Date
             myDate = Date.Now
@@ -2352,12 +2355,12 @@ NextEntry:
             myRegKey.SetValue("LastSyncSuccess", stLastSync)
             myLog("[LastSync: " & stLastSync & "]")
             mySetLabel(lblLastSync, "Last Sync: " & stLastSync)
+            myRegKey.Close()
+            myLog("[Registry key closed]")
         Catch
 
         End Try
 
-        myRegKey.Close()
-        myLog("[Registry key closed]")
         myStatus("Outlook Sync complete!")
         myStoppingThread()
         ' The coloured icon marks success; every abort path uses the grey one.

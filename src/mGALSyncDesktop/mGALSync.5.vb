@@ -149,6 +149,8 @@ Partial Public Class mGALSync
                             myLogClose()
                             Exit Sub
                         End If
+                        ' The installed program is fetched again, so the check reads the new copy.
+                        m_rapi.CopyFileFromDevice(stDeviceEXEPath, "\mGALSync\mGALSync.exe", True)
                         Continue Do
                     Else
                         myStatus("Device Sync reset aborted")
@@ -245,7 +247,8 @@ Partial Public Class mGALSync
         If intFilters > 0 Then
             ' Filters are stored as Filter0 through Filter(n-1), hence intX - 1.
             For intX = 1 To intFilters
-                colFilters.Add(regkey.GetValue("Filter" & (intX - 1).ToString), Nothing, Nothing, Nothing)
+                stFilter = CStr(regkey.GetValue("Filter" & (intX - 1).ToString))
+                colFilters.Add(stFilter, Nothing, Nothing, Nothing)
                 myLog("[Filter: " & stFilter & "]")
             Next
         End If
@@ -419,6 +422,11 @@ Partial Public Class mGALSync
         Dim hasFilter As Boolean
         Dim negatedFilter As Short
         Dim stField, stOperator, stValue, stCurrentFilter, stContact As String
+        ' With only "doesn't contain" filters, an entry that none of them finds counts.
+        Dim onlyNegatedFilters As Boolean = True
+        For Each stCurrentFilter In colFilters
+            If InStr(stCurrentFilter, vbTab & "doesn't contain" & vbTab) = 0 Then onlyNegatedFilters = False
+        Next
 
         'If there are filters, count each item it is added
         If intFilters > 0 Then
@@ -577,11 +585,11 @@ Partial Public Class mGALSync
                             End If
                     End Select
                 Next
-                ' An entry counts only if at least one positive filter matched and no "doesn't
-                ' contain" filter found its value. negatedFilter is 0 when no "doesn't contain"
-                ' filter ran, 1 when every one so far passed, and -1 (which sticks) after any hit.
-                ' With only "doesn't contain" filters, hasFilter stays False and no entry counts.
-                If (hasFilter = True And negatedFilter = 0) Or (hasFilter = True And negatedFilter = 1) Then
+                ' An entry counts only if at least one positive filter matched (or there are none)
+                ' and no "doesn't contain" filter found its value. negatedFilter is 0 when no
+                ' "doesn't contain" filter ran, 1 when every one so far passed, and -1 (which
+                ' sticks) after any hit.
+                If (hasFilter = True Or onlyNegatedFilters) And negatedFilter <> -1 Then
                     intAddressListEntries = intAddressListEntries + 1
                 End If
                 mySetLabel(StatusBar, "Found " & intAddressListEntries.ToString & " filtered Address List entries of " & intX.ToString)
@@ -1021,7 +1029,7 @@ Partial Public Class mGALSync
                     Next
                     ' This is the same acceptance rule as the counting pass. Rows that fail it
                     ' jump past the export and the BAK walk.
-                    If hasFilter = True And negatedFilter = 0 Or hasFilter = True And negatedFilter = 1 Then
+                    If (hasFilter = True Or onlyNegatedFilters) And negatedFilter <> -1 Then
                     Else
                         GoTo SkipRecord
                     End If
@@ -1401,11 +1409,11 @@ SkipRecord:
         myLog("[Opening Registry key...]")
         Dim regkey2 As Microsoft.Win32.RegistryKey
         ' The key is opened writable here, unlike the read-only open used for the settings.
-        regkey2 = Registry.LocalMachine.OpenSubKey(stAppKey, True)
-        myLog("[Registry key opened...]")
-
         'LastSyncSuccess
         Try
+            ' A key that can't be opened for writing is passed over like a failed write.
+            regkey2 = Registry.LocalMachine.OpenSubKey(stAppKey, True)
+            myLog("[Registry key opened...]")
             ' DateTime.ToString uses the current culture, so the stored text follows the user's
             ' regional settings.
             Dim dtLastSyncSuccess As DateTime = DateTime.Now
@@ -1413,10 +1421,10 @@ SkipRecord:
             regkey2.SetValue("LastSyncSuccess", stLastSyncSuccess)
             myLog("[LastSync: " & stLastSyncSuccess & "]")
             mySetLabel(lblLastSync, "Last Sync: " & stLastSyncSuccess)
+            regkey2.Close()
+            myLog("[Registry key closed]")
         Catch
         End Try
-        regkey2.Close()
-        myLog("[Registry key closed]")
 
         myStatus("Device Sync complete! Check device for progress...")
         myStoppingThread()

@@ -133,7 +133,7 @@ Partial Public Class mGALSync
     'USED TO HELP FIND AND DISPLAY THE FORM
     Declare Auto Function FindWindow Lib "user32" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpClassWindow As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
 
-    Declare Auto Function ShowWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Long) As Long
+    Declare Auto Function ShowWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Integer) As Integer
 	''' <summary>
 	''' Shows the window without taking focus from the active window. SW_SHOW activates it.
 	''' </summary>

@@ -503,6 +503,9 @@ namespace mGALSyncDevice
 				Message = "Re-checking " + numbmax.ToString() + " GAL entries...";
 				this.Invoke(new EventHandler(myStatusUpdate));
 				StreamWriter sw = new StreamWriter("\\mGALNoDetails.bak");
+				// stringArray, the array from the last Split, is reused as a buffer of the six
+				// fields; an empty file leaves it null and a short last line too short.
+				Array.Resize(ref stringArray, 6);
 				// POOM item indexes are 1-based, so the loop runs 1..numbmax. numbmax is the count
 				// taken after the import.
 				for (contactid=1;contactid<=numbmax;contactid++)
@@ -510,9 +513,6 @@ namespace mGALSyncDevice
 					try
 					{
 						myContact = (PocketOutlook.Contact)poicContactsCollection.Item(contactid);
-						// stringArray is the array from the last Split, reused as a buffer. Each
-						// index written here must exist in it. If one does not, the catch skips
-						// that entry and it is not written to the backup.
 						stringArray[0] = myContact.FileAs;
 						stringArray[1] = myContact.FirstName;
 						stringArray[2] = myContact.LastName;
@@ -781,6 +781,8 @@ namespace mGALSyncDevice
 				Message = "Re-checking " + numbmax.ToString() + " GAL entries...";
 				this.Invoke(new EventHandler(myStatusUpdate));
 				StreamWriter sw = new StreamWriter("\\mGALFullDetails.bak");
+				// The buffer of the last Split, grown to the 24 fields if that line was shorter.
+				Array.Resize(ref stringArray, 24);
 				for (contactid=1;contactid<=numbmax;contactid++)
 				{
 					try
@@ -813,7 +815,7 @@ namespace mGALSyncDevice
 						textRec = null;
 						// Fields 0 to 22 are each followed by a tab and field 23 closes the line:
 						// 24 fields, the full-details input layout. Indexes 14 and 17 keep
-						// whatever the buffer held from the last parsed line.
+						// whatever the buffer held from the last parsed line, if anything.
 						for (numbcount=0;numbcount<=22;numbcount ++)
 						{
 							textRec = textRec + stringArray[numbcount] + delimStr;
@@ -1264,6 +1266,8 @@ namespace mGALSyncDevice
 			// The close is cancelled and the whole app exits instead. The tray icon is removed
 			// first, so it does not linger.
 			e.Cancel = true; // Prevent the user from closing this window 
+			// As Exit is disabled while a job runs, the window stays until the job has ended.
+			if (boThreadRunning) return;
 			myNotifyIcon.Remove();
 			this.Closing -= new System.ComponentModel.CancelEventHandler(this.frmMain_Closing); // Application.Exit closes this form again
 			Application.Exit(); //Application is terminated

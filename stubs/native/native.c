@@ -74,7 +74,7 @@ void *FindWindow(const char *class_name, const char *window_name)
 }
 
 /* Maps the window and raises it over the others. */
-long ShowWindow(void *window, long show)
+int ShowWindow(void *window, int show)
 {
 	Display *display = open_display();
 	(void)show;
@@ -87,7 +87,7 @@ long ShowWindow(void *window, long show)
 
 int SetForegroundWindow(void *window)
 {
-	return (int)ShowWindow(window, 5);
+	return ShowWindow(window, 5);
 }
 
 void *ExtractIconEx(const char *file, int index, int large, void **icon, unsigned int count)

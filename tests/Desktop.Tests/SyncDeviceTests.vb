@@ -121,6 +121,16 @@ Public Class SyncDeviceTests
         Assert.Equal({AnnLine}, ReadDevice("\mGALNoDetails.dat"))
     End Sub
 
+    <Fact>
+    Public Sub OnlyDoesntContainFiltersSendTheEntriesTheyPass()
+        Dock({Ann, Bob, Carla}, "Filters", 1, "Filter0", "Name" & vbTab & "doesn't contain" & vbTab & "Bob")
+        File.WriteAllText(DeviceFile("\mGALNoDetails.bak"), "")
+
+        Sync()
+
+        Assert.Equal({AnnLine, CarlaLine}, ReadDevice("\mGALNoDetails.dat"))
+    End Sub
+
     ''' <summary>
     ''' With no BAK the device is reset first. A reset drops any data file already there, so the data
     ''' must land only once the device program has carried the reset out (it deletes \mGALReset.dat).

@@ -82,6 +82,10 @@ Public Class SyncPCTests
         Assert.EndsWith("Outlook Sync complete!", Sync("mnuFileSyncPC"))
 
         Assert.Equal(expected, Names(profile))
+        ' The next sync finds the contacts it made still passing the filter, and leaves them as they are.
+        Dim synced As String = File.ReadAllText(Path.Combine(profile, "Contacts.txt"))
+        Sync()
+        Assert.Equal(synced, File.ReadAllText(Path.Combine(profile, "Contacts.txt")))
     End Sub
 
     <Fact>

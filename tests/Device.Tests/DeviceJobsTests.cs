@@ -95,8 +95,8 @@ namespace Device.Tests
 		{
 			File.WriteAllLines("\\mGALNoDetails.dat", new[] {
 				"Smith, John\tJohn\tSmith\t+44 1\t+44 7\tjohn@example.com",
-				"Short, Line\tonly",
-				"Adams, Ann\tAnn\tAdams\t+44 2\t\tann@example.com" });
+				"Adams, Ann\tAnn\tAdams\t+44 2\t\tann@example.com",
+				"Short, Line\tonly" });
 
 			Run("mySyncGALNoDetails");
 
@@ -127,6 +127,12 @@ namespace Device.Tests
 			Assert.DoesNotContain("v14", stored);
 			Assert.DoesNotContain("v17", stored);
 			Assert.False(File.Exists("\\mGALFullDetails.dat"));
+
+			// An empty file still writes the GAL contacts to the backup.
+			File.WriteAllText("\\mGALFullDetails.dat", "");
+			Run("mySyncGALFullDetails");
+			fields[14] = fields[17] = "";
+			Assert.Equal(new[] { string.Join("\t", fields) }, File.ReadAllLines("\\mGALFullDetails.bak"));
 		}
 
 		[Fact]
