@@ -440,9 +440,9 @@ Partial Public Class mGALSync
         ' A zero handle means no window with that title exists, so this process becomes the
         ' running copy.
         If hWnd.ToInt32() <> 0 Then
-            ' 5 is SW_SHOW. It brings the window back when it was hidden to the tray; the second
-            ' process then exits without creating a form.
-            ShowWindow(hWnd, 5)
+            ' It brings the window back when it was hidden to the tray; the second process then
+            ' exits without creating a form.
+            ShowWindow(hWnd, SW_SHOW)
         Else
             ' Blocks until the main form closes, so the single-instance check only covers the
             ' lifetime of this window.

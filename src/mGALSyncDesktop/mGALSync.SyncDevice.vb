@@ -122,9 +122,9 @@ Partial Public Class mGALSync
             Try
                 ' If either version can't be read, the exception is swallowed, and Exit Do skips
                 ' the check.
-                Dim stDeviceEXEVersion As String = Convert.ToString(FileVersionInfo.GetVersionInfo(Application.StartupPath & "\mGALSyncDevice.exe").FileVersion)
+                Dim stDeviceEXEVersion As String = FileVersionInfo.GetVersionInfo(Application.StartupPath & "\mGALSyncDevice.exe").FileVersion
                 myLog("[Device EXE version checked]")
-                Dim stDesktopEXEVersion As String = Convert.ToString(FileVersionInfo.GetVersionInfo(Application.StartupPath & "\mGALSync.exe").FileVersion)
+                Dim stDesktopEXEVersion As String = FileVersionInfo.GetVersionInfo(Application.StartupPath & "\mGALSync.exe").FileVersion
                 myLog("[Desktop EXE version checked]")
                 ' Any difference in FileVersion text prompts an upgrade, whichever side is newer.
                 If Not stDeviceEXEVersion = stDesktopEXEVersion Then
@@ -248,7 +248,7 @@ Partial Public Class mGALSync
             ' Filters are stored as Filter0 through Filter(n-1), hence intX - 1.
             For intX = 1 To intFilters
                 stFilter = CStr(regkey.GetValue("Filter" & (intX - 1).ToString))
-                colFilters.Add(stFilter, Nothing, Nothing, Nothing)
+                colFilters.Add(stFilter)
                 myLog("[Filter: " & stFilter & "]")
             Next
         End If
@@ -356,7 +356,6 @@ Partial Public Class mGALSync
             myStatus("Opening '" & stAddressList & "' (No Details)...")
         End If
         Try
-            ' The existing comment notes this can fail when the list exists only in cached mode.
             objAddressList = objAddressLists.Item(intDefaultAddressList)
             myLog("[Address List object set]")
         Catch

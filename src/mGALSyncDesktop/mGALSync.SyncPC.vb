@@ -5,7 +5,7 @@ Partial Public Class mGALSync
     Inherits System.Windows.Forms.Form
 
 
-#Region "Sync PowerClient"
+#Region "Sync PC"
     ''' <summary>
     ''' Runs one full sync of the chosen address list into the default Contacts folder. The steps
     ''' are: read settings, log on, pick the address list, count and optionally filter its entries,
