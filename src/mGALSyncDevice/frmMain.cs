@@ -39,7 +39,6 @@ namespace mGALSyncDevice
 		private System.Windows.Forms.MenuItem mnuHelpAbout;
 		private System.Windows.Forms.Timer timer;
 		private PocketOutlook.ItemCollection poicContactsCollection;
-		private PocketOutlook.Contact contact;
 		private MyNotifyIcon myNotifyIcon;
 
 		private System.Windows.Forms.ListBox ListBox1;
@@ -921,12 +920,11 @@ namespace mGALSyncDevice
 			}
 			if (numbmax > 0)
 			{
-				string mshText;
-				string mshTitle;
-				mshTitle = "Reset Device Sync?";
-				mshText = "This will remove " + numbmax.ToString() + " GAL Contacts. Continue with Device Sync Reset?";
-				MessageBoxButtons myButtons = new MessageBoxButtons();
-				myButtons = MessageBoxButtons.YesNo;
+				string msgText;
+				string msgTitle;
+				msgTitle = "Reset Device Sync?";
+				msgText = "This will remove " + numbmax.ToString() + " GAL Contacts. Continue with Device Sync Reset?";
+				MessageBoxButtons myButtons = MessageBoxButtons.YesNo;
 				DialogResult result;
 				// When the reset trigger file is present the removal goes ahead without asking.
 				// The prompt appears only without it.
@@ -936,7 +934,7 @@ namespace mGALSyncDevice
 				} 
 				else
 				{
-					result = MessageBox.Show(mshText, mshTitle, myButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1);
+					result = MessageBox.Show(msgText, msgTitle, myButtons, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1);
 				}
 				if (result == DialogResult.Yes)
 				{
