@@ -1,7 +1,7 @@
 Imports System.IO
 Imports mGALSyncDesktop
 
-''' <summary>The main window: start (D1), stop (D4), hide and show (D13), details (D14), docking (D16).</summary>
+''' <summary>The main window: start, stop, hide and show, details, docking.</summary>
 Public Class MainWindowTests
     Implements IDisposable
 

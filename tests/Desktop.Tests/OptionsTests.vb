@@ -2,7 +2,7 @@ Imports System.IO
 Imports mGALSyncDesktop
 Imports mGALSyncDesktop.mGALSync
 
-''' <summary>The Options dialog (job D8), driven through its own controls and handlers.</summary>
+''' <summary>The Options dialog, driven through its own controls and handlers.</summary>
 Public Class OptionsTests
 
     Private Shared Function OpenOptions() As frmOptions

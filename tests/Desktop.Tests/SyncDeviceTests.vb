@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports mGALSyncDesktop.mGALSync
 
-''' <summary>Job D3: the device sync sends the new, changed and removed entries to the docked device (issue 5).</summary>
+''' <summary>The device sync sends the new, changed and removed entries to the docked device.</summary>
 Public Class SyncDeviceTests
     Private Shared ReadOnly Ann As Object() = {PR_DISPLAY_NAME, "Ann Lee", PR_GIVEN_NAME, "Ann", PR_SURNAME, "Lee", PR_BUSINESS_TELEPHONE_NUMBER, "0101", PR_SMTP_ADDRESS, "ann.lee@example.com", PR_DEPARTMENT_NAME, "Sales"}
     Private Shared ReadOnly Bob As Object() = {PR_DISPLAY_NAME, "Bob Marsh", PR_GIVEN_NAME, "Bob", PR_SURNAME, "Marsh", PR_BUSINESS_TELEPHONE_NUMBER, "0202", PR_SMTP_ADDRESS, "bob.marsh@example.com", PR_DEPARTMENT_NAME, "Sales"}

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports mGALSyncDesktop.mGALSync
 
-''' <summary>Job D2: the Outlook sync copies the address list into the Outlook contacts (issue 4).</summary>
+''' <summary>The Outlook sync copies the address list into the Outlook contacts.</summary>
 Public Class SyncPCTests
     Private Shared ReadOnly Ann As Object() = {PR_DISPLAY_NAME, "Ann Lee", PR_GIVEN_NAME, "Ann", PR_SURNAME, "Lee", PR_SMTP_ADDRESS, "ann.lee@example.com", PR_BUSINESS_TELEPHONE_NUMBER, "0101", PR_DEPARTMENT_NAME, "Sales"}
     Private Shared ReadOnly Bob As Object() = {PR_DISPLAY_NAME, "Bob Marsh", PR_GIVEN_NAME, "Bob", PR_SURNAME, "Marsh", PR_SMTP_ADDRESS, "bob.marsh@example.com", PR_BUSINESS_TELEPHONE_NUMBER, "0202", PR_DEPARTMENT_NAME, "Sales"}

@@ -2,8 +2,8 @@ Imports System.IO
 Imports mGALSyncDesktop
 
 ''' <summary>
-''' Delete synced contacts in Outlook (D5) and on the device (D6), email the log (D11), create a
-''' test contact (D12) and registration (D9).
+''' Delete synced contacts in Outlook and on the device, email the log, create a test contact and
+''' registration.
 ''' </summary>
 Public Class ToolsTests
     Implements IDisposable
